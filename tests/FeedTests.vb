@@ -52,6 +52,26 @@ Public Class FeedTests
     End Sub
 
     <Fact>
+    Public Sub RemoveTakesOneCountAndStopsQuotesAtZero()
+        Using feed As New FeedProcess()
+            feed.Send(FeedProcess.HistoryRequest("EURUSD", "60", 1, "first"))
+            feed.Send(FeedProcess.HistoryRequest("EURUSD", "60", 1, "second"))
+            Dim percent As Integer = feed.WaitFor(Function(line) line = "PERCENT|100", feed.WaitFor(Function(line) line = "PERCENT|100") + 1, 40)
+            feed.WaitFor(IsQuoteRow("EURUSD"), percent)
+
+            feed.Send("RemoveTicker!@#EURUSD&1!@#60")
+            Thread.Sleep(3000)
+            feed.WaitFor(IsQuoteRow("EURUSD"), feed.Lines.Count, 10)
+
+            feed.Send("RemoveTicker!@#EURUSD&2!@#60")
+            Thread.Sleep(3000)
+            Dim stopped As Integer = feed.Lines.Count
+            Thread.Sleep(5000)
+            Assert.Empty(feed.Lines.Skip(stopped))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UnloadHandsAZeroHandleAndEnds()
         Using feed As New FeedProcess()
             feed.Send("UnloadEXE")

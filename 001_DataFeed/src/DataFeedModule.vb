@@ -116,7 +116,7 @@ Module DataFeedModule
 
     Private Sub InputBox_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles InputBox.TextChanged
 
-        If InStr(InputBox.Text, DelimiterToken) Then
+        If InStr(InputBox.Text, DelimiterToken) AndAlso Not InputBox.Text.StartsWith(RemoveTickerCommand) Then
 
             Try
                 Dim input() As String = Split(InputBox.Text, "!@#")
