@@ -28,7 +28,7 @@ Public Class FeedTests
             Dim lines As List(Of String) = feed.Lines
             Assert.Equal({"SETUP|EURUSD|-60|3|MDF|Euro|" & start, "LABEL|EURUSD|-60|1|Open", "LABEL|EURUSD|-60|2|Low", "LABEL|EURUSD|-60|3|High"}, lines.Skip(setup).Take(4))
 
-            Dim history As String = New HttpClient().GetStringAsync("http://127.0.0.1:" & feed.Port & "/bridge/history.php?symbol=EURUSD&offset=3&interval=H1").Result
+            Dim history As String = New HttpClient(New HttpClientHandler With {.UseProxy = False}).GetStringAsync("http://127.0.0.1:" & feed.Port & "/bridge/history.php?symbol=EURUSD&offset=3&interval=H1").Result
             Dim expected As New List(Of String)
             For Each bar As String() In history.Split(vbLf).Skip(1).Where(Function(row) row <> "").Select(Function(row) row.Split("|"c)).Reverse()
                 If String.CompareOrdinal(bar(1), start) > 0 Then

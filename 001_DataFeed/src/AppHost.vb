@@ -10,8 +10,6 @@ Namespace AppHost
         Public Sub New()
             UsrNotfy = New NotifyIcon()
             UsrNotfy.Icon = SystemIcons.Application
-            UsrNotfy.Text = "MetaTrader4 MDF Datastream"
-            ShowInTaskbar = False
         End Sub
     End Class
 
