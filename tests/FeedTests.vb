@@ -30,8 +30,10 @@ Public Class FeedTests
 
             Dim history As String = New HttpClient(New HttpClientHandler With {.UseProxy = False}).GetStringAsync("http://127.0.0.1:" & feed.Port & "/bridge/history.php?symbol=EURUSD&offset=3&interval=H1").Result
             Dim expected As New List(Of String)
+            ' A bar that began between the feed's download and this one is not the feed's.
+            Dim newest As String = lines(percent - 1).Split("|"c)(3)
             For Each bar As String() In history.Split(vbLf).Skip(1).Where(Function(row) row <> "").Select(Function(row) row.Split("|"c)).Reverse()
-                If String.CompareOrdinal(bar(1), start) > 0 Then
+                If String.CompareOrdinal(bar(1), start) > 0 AndAlso String.CompareOrdinal(bar(1), newest) <= 0 Then
                     expected.AddRange(bar.Skip(2).Select(Function(price) "ROW|EURUSD|-60|" & bar(1) & "|" & Double.Parse(price, CultureInfo.InvariantCulture).ToString("R", CultureInfo.InvariantCulture) & "|0"))
                 End If
             Next
