@@ -50,6 +50,12 @@ Public Class FeedTests
             Dim quote As Integer = feed.WaitFor(IsQuoteRow("BTCUSD"), percent)
             Assert.EndsWith("|43263|0", feed.Lines(quote))
             Assert.Contains("GET http://feed.example/bridge/quotes.php?s=BTCUSD", feed.Lines)
+
+            ' A history download that fails (FeedServer knows no ZZZZZZ) leaves the quotes going.
+            feed.Send(FeedProcess.HistoryRequest("ZZZZZZ", "60", 1))
+            feed.WaitFor(Function(line) line.StartsWith("GET http://feed.example/bridge/history.php?symbol=ZZZZZZ"))
+            Thread.Sleep(3000)
+            feed.WaitFor(IsQuoteRow("BTCUSD"), feed.Lines.Count, 10)
         End Using
     End Sub
 

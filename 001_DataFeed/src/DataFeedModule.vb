@@ -180,11 +180,12 @@ Module DataFeedModule
 
                 IsBusy = False
             Catch ex As Exception
-                ' Only an exception with exactly this message shows the "not found" balloon.
-                ' Missing fields and ParseDate's wrapped error end here silently.
-                If ex.Message = "Input string was not in a correct format." Then
+                IsBusy = False
+                ' Only a period that is not a number shows the "not found" balloon. Missing fields
+                ' and ParseDate's wrapped error end here silently.
+                If TypeOf ex Is FormatException Then
                     Dim str_string As String = "Data Stream not found."
-                    AppHost.MainForms.NotifyHost.UsrNotfy.ShowBalloonTip(5000, "MetaTrader4 MDF Datastream", str_string, System.Windows.Forms.ToolTipIcon.Error)
+                    ShowNotification(str_string, System.Windows.Forms.ToolTipIcon.Error)
                     UpdatePercent(100)
                     Application.DoEvents()
                     Threading.Thread.Sleep(8000)
@@ -437,6 +438,7 @@ Module DataFeedModule
                 strAsk = fields(2)
                 strDate = fields(3)
                 Dim parsed As Boolean = DateTime.TryParse(strDate, rowDate)
+                If Not parsed Then Continue For
                 serial_date = rowDate.ToOADate
                 ' Commas are stripped as thousands separators before Val, and the quoted price is
                 ' the bid/ask midpoint: bid "1,234.5" and ask "1,235.5" give (1234.5 + 1235.5) / 2
@@ -446,10 +448,9 @@ Module DataFeedModule
                 price /= 2
                 For Each objKey In PendingCounts.Keys
                     keyParts = objKey.ToString.Split("|")
-                    ' This is a substring test, so a pending key "EUR" also matches "EURUSD". The
-                    ' row is written under the symbol from the response, once for each matching
-                    ' key's period.
-                    If InStr(symbol, keyParts(0)) Then
+                    ' The row is written under the symbol from the response, once for each of
+                    ' its pending periods.
+                    If symbol = keyParts(0) Then
                         period = CSng(keyParts(1))
                         result = NSTSETVALUE(symbol, period, 1, serial_date)
                         result = NSTSETVALUE(symbol, period, 2, price)

@@ -28,7 +28,7 @@ Public Class Form1
     End Enum
 
     Private Sub AxNSTOrders1_CancelOrder(ByVal sender As Object, ByVal e As AxNSTOrdersAPI.__NSTOrders_CancelOrderEvent) Handles AxNSTOrders1.CancelOrder
-        AxNSTOrders1.OrderFilled(e.orderId, 1, 0)
+        AxNSTOrders1.OrderCanceled(e.orderId)
     End Sub
 
 
@@ -52,8 +52,7 @@ Public Class Form1
         Dim CancelCode As Integer
         Dim ErrMsg As String
         Dim tmpRet As String
-        ' Any exception is swallowed here, including a failed web request. The order then gets
-        ' neither a fill nor a cancel.
+        ' Any exception, including a failed web request, cancels the order.
         Try
             ' A short entry sells and a short exit buys. An action not listed leaves buysell at 0,
             ' which is sent as Action=0.
@@ -67,17 +66,19 @@ Public Class Form1
                 Case NSOrderActoin.SHORTEXIT_ACTION
                     buysell = Order.LongBuy
             End Select
-            ' Only market orders, or types not listed, reach the web page. The listed types get no
-            ' fill or cancel report.
+            ' Only market orders, or types not listed, reach the web page. The listed types are
+            ' cancelled.
             Select Case e.orderType
                 Case NSOrderOptions.STOP_ORDER, NSOrderOptions.LIMIT_ORDER, NSOrderOptions.STOPLIMIT_ORDER, NSOrderOptions.MARKETCLOSE_ORDER
                     Msg = "Order type not supported"
+                    CancelCode = AxNSTOrders1.OrderCanceled(e.orderId)
+                    ShowPopupMsg(Msg, ToolTipIcon.Error)
                 Case Else
                     tmpRet = PlacOrder(e.ticker, CStr(e.shares), buysell)
 
                     ' The reply is read as "code|price". A numeric code above zero is a fill at
-                    ' result(1). If the first field is not numeric, nothing is reported. A reply
-                    ' without "|" cancels.
+                    ' result(1). A first field that is not numeric, or a reply without "|",
+                    ' cancels.
                     result = tmpRet.Split("|"c)
                     If result.Length > 1 Then
                         If IsNumeric(result(0)) Then
@@ -93,6 +94,8 @@ Public Class Form1
                                     ErrMsg = "Market is closed, please try later."
                                     ShowPopupMsg(ErrMsg, ToolTipIcon.Error)
                             End Select
+                        Else
+                            CancelCode = AxNSTOrders1.OrderCanceled(e.orderId)
                         End If
                     Else
                         'process error trade and cancel the order
@@ -102,6 +105,7 @@ Public Class Form1
                     End If
             End Select
         Catch ex As Exception
+            CancelCode = AxNSTOrders1.OrderCanceled(e.orderId)
         End Try
     End Sub
     ''' <summary>
