@@ -68,12 +68,12 @@ Module DataFeedModule
 
     Public Sub ShowNotification(ByVal strNotification As String, ByVal Icon As System.Windows.Forms.ToolTipIcon)
         ' A hidden tray icon shows no balloon, so it is made visible first.
-        AppHost.MainForms.NotifyHost.UsrNotfy.Visible = True
-        AppHost.MainForms.NotifyHost.UsrNotfy.ShowBalloonTip(5000, "MetaTrader4 MDF Datastream", strNotification, Icon)
+        My.Forms.NotifyHost.UserNotify.Visible = True
+        My.Forms.NotifyHost.UserNotify.ShowBalloonTip(5000, "MetaTrader4 MDF Datastream", strNotification, Icon)
     End Sub
 
     Public Sub HideNotification()
-        AppHost.MainForms.NotifyHost.UsrNotfy.Visible = False
+        My.Forms.NotifyHost.UserNotify.Visible = False
     End Sub
     Public Function GetIntervalName(ByVal Period As String) As String
 
