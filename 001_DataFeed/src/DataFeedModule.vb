@@ -8,16 +8,12 @@ Module DataFeedModule
     Private Declare Function NSTSETLABEL Lib "NSTFEED.DLL" (ByVal StrSymbol As String, ByVal FltDecimalPlaces As Single, ByVal IntRow As Integer, ByVal StrLabel As String) As Integer
     Private Declare Function NSTSETVALUE Lib "NSTFEED.DLL" (ByVal StrSymbol As String, ByVal FltDecimalPlaces As Single, ByVal IntRow As Integer, ByVal Value As Double) As Integer
     Private Declare Function NSTCOMMITROW Lib "NSTFEED.DLL" (ByVal StrSymbol As String, ByVal FltDecimalPlaces As Single) As Integer
-    Private Declare Sub SetDataFeedhwnd Lib "NSTFEED.DLL" (ByVal nod As Long)
-    Private Declare Sub UpdatePercent Lib "NSTFEED.DLL" (ByVal njunk As Long)
+    Private Declare Sub SetDataFeedhwnd Lib "NSTFEED.DLL" (ByVal hwnd As Long)
+    Private Declare Sub UpdatePercent Lib "NSTFEED.DLL" (ByVal percent As Long)
 
     Public Const UnloadExeCommand As String = "UnloadEXE" ' This commands the program to stop sending new data and exit
     Public Const UserCredentialsKey As String = "UserIDPassword" ' not really used right now but allows you to see what the user ID and password is
     Public Const RemoveTickerCommand As String = "RemoveTicker"
-    ''' <summary>
-    ''' The handlers split on the literal "!@#" rather than on this constant, so both must change
-    ''' together.
-    ''' </summary>
     Public Const DelimiterToken As String = "!@#"
 
     Private Const SymbolDecimalPlaces As Integer = 6
@@ -28,7 +24,7 @@ Module DataFeedModule
 
     Private Const MinuteDecimalPlaces As Single = 5
 
-    Private Const MaxSymbolNameLength As Integer = 40
+    Private Const MaxDescriptionLength As Integer = 40
 
     Friend WithEvents InputBox As System.Windows.Forms.TextBox
 
@@ -49,8 +45,7 @@ Module DataFeedModule
 
     Public Function ParseDate(ByVal strDate As String) As DateTime
         Try
-            Dim convertedDate As DateTime = DateTime.Parse(strDate)
-            Return convertedDate
+            Return DateTime.Parse(strDate)
         Catch ex As Exception
             Throw New Exception("Wrong string format: " & strDate, ex)
         End Try
@@ -61,8 +56,7 @@ Module DataFeedModule
         InputBox = New TextBox()
         ' Reading Handle creates the window. The DLL gets this handle and delivers requests as
         ' text changes on it.
-        Dim handlePtr As Integer = InputBox.Handle.ToInt32()
-        Call SetDataFeedhwnd(handlePtr)
+        Call SetDataFeedhwnd(InputBox.Handle.ToInt32())
 
     End Sub
 
@@ -78,35 +72,26 @@ Module DataFeedModule
     Public Function GetIntervalName(ByVal Period As String) As String
 
         Dim var_period_number As Integer = Period
-        Dim period_test As Integer = var_period_number
         Dim str_return As String = ""
         'M1,M5,M15,M30,H1,H4,D1
         Select Case var_period_number
             Case 1
-                period_test = 1
                 str_return = "M1"
             Case 5
-                period_test = 5
                 str_return = "M5"
             Case 15
-                period_test = 15
                 str_return = "M15"
             Case 30
-                period_test = 30
                 str_return = "M30"
             Case 60
-                period_test = 60
                 str_return = "H1"
             Case 240
-                period_test = 240
                 str_return = "H4"
             Case 1440
-                period_test = 1440
                 str_return = "D1"
             Case Else
                 ' Any period not in the list falls back to M1. A non-numeric Period throws on the
                 ' Integer conversion above.
-                period_test = 1
                 str_return = "M1"
 
         End Select
@@ -119,14 +104,13 @@ Module DataFeedModule
         If InStr(InputBox.Text, DelimiterToken) AndAlso Not InputBox.Text.StartsWith(RemoveTickerCommand) Then
 
             Try
-                Dim input() As String = Split(InputBox.Text, "!@#")
+                Dim input() As String = Split(InputBox.Text, DelimiterToken)
                 Dim str_ticker As String = input(0)
-                Dim str_label_title As String = str_ticker ' used when adding labels to description
                 Dim PeriodText As String = ""
                 Dim strDescription As String = input(1)
 
                 Dim datasource As String = input(2)
-                Dim shortdatasourceName As String = input(3)
+                Dim intervalName As String = input(3)
 
                 ' The period is negated and passed as the DLL's decimal-places argument, so a
                 ' symbol is addressed in the feed as symbol plus negative period. The remove
@@ -139,7 +123,7 @@ Module DataFeedModule
 
 
                 Dim columns As New Collection
-                shortdatasourceName = GetIntervalName(shortdatasourceName) ' translates the period into something like M5 M30 H1 etc
+                intervalName = GetIntervalName(intervalName) ' translates the period into something like M5 M30 H1 etc
 
                 columns.Add("Open", Nothing, Nothing)
                 columns.Add("Low", Nothing, Nothing)
@@ -150,16 +134,16 @@ Module DataFeedModule
                 SetupTickerData(str_ticker, strDescription, dblPeriod, columns, datasource, InputDateTime.ToOADate)
 
 
-                Dim days_shift As TimeSpan = DateTime.Today.Subtract(ParseDate(CStr(InputDateTime)).Date)
+                Dim days_shift As TimeSpan = DateTime.Today.Subtract(InputDateTime.Date)
 
                 ' The history offset is whole days since the start date plus one: a start date two
                 ' days before today gives 3.
-                Dim ivalue As Integer = CInt(days_shift.TotalDays) + 1
-                Dim temp As Object = FetchRemoteData(str_label_title, ivalue, shortdatasourceName)
+                Dim dayOffset As Integer = CInt(days_shift.TotalDays) + 1
+                Dim history As String = FetchRemoteData(str_ticker, dayOffset, intervalName)
 
 
                 BOOL_FIRST_LOAD = True
-                AddContentsToDataStream(PeriodText, str_label_title, strDescription, datasource, columns, InputDateTime, dblPeriod, temp, dblPeriod)
+                AddContentsToDataStream(PeriodText, str_ticker, strDescription, datasource, columns, InputDateTime, dblPeriod, history, dblPeriod)
                 UpdatePercent(100)
                 ' This blocks the handler's thread for 8 s while the balloon shows, and IsBusy
                 ' stays set meanwhile.
@@ -168,11 +152,11 @@ Module DataFeedModule
                 Try
                     ' The key is symbol, "|" and the negated period, for example "EURUSD|-60". It
                     ' is counted only after the history load has finished without an exception.
-                    If PendingCounts.ContainsKey(str_label_title & "|" & dblPeriod) = True Then
-                        PendingCounts(str_label_title & "|" & dblPeriod) += 1
+                    If PendingCounts.ContainsKey(str_ticker & "|" & dblPeriod) = True Then
+                        PendingCounts(str_ticker & "|" & dblPeriod) += 1
 
                     Else
-                        PendingCounts.Add(str_label_title & "|" & dblPeriod, 1)
+                        PendingCounts.Add(str_ticker & "|" & dblPeriod, 1)
                     End If
                 Catch countEx As Exception
 
@@ -184,8 +168,7 @@ Module DataFeedModule
                 ' Only a period that is not a number shows the "not found" balloon. Missing fields
                 ' and ParseDate's wrapped error end here silently.
                 If TypeOf ex Is FormatException Then
-                    Dim str_string As String = "Data Stream not found."
-                    ShowNotification(str_string, System.Windows.Forms.ToolTipIcon.Error)
+                    ShowNotification("Data Stream not found.", System.Windows.Forms.ToolTipIcon.Error)
                     UpdatePercent(100)
                     Application.DoEvents()
                     Threading.Thread.Sleep(8000)
@@ -198,11 +181,10 @@ Module DataFeedModule
 
         ElseIf InStr(InputBox.Text, RemoveTickerCommand) Then
 
-            Dim input() As String = Split(InputBox.Text, "!@#")
+            Dim input() As String = Split(InputBox.Text, DelimiterToken)
             Dim ticker As String = Split(input(1), "&")(0)
 
 
-            Dim description As String = ""
             ' did user ask us to remove it
 
             Dim PeriodValue As Single = Single.Parse(input(2)) * -1
@@ -226,21 +208,21 @@ Module DataFeedModule
         End If
 
     End Sub
-    Private Sub SetupTickerData(ByVal strSymbol As String, ByVal strDescription As String, ByVal zone_id As Single, ByRef columns As Collection, ByVal source As String, ByVal idxDateTime As Double)
+    Private Sub SetupTickerData(ByVal strSymbol As String, ByVal strDescription As String, ByVal decimalPlaces As Single, ByRef columns As Collection, ByVal source As String, ByVal serialDate As Double)
 
 
         ' Descriptions longer than 40 characters are cut to their first 40.
-        If strDescription.Length > MaxSymbolNameLength Then
-            strDescription = strDescription.Remove(MaxSymbolNameLength)
+        If strDescription.Length > MaxDescriptionLength Then
+            strDescription = strDescription.Remove(MaxDescriptionLength)
         End If
 
         Dim result As Integer
         Try
             ' A throwing setup call is retried once; a second failure goes to the caller.
-            result = NSTSETUPDATA(strSymbol, strDescription, zone_id, columns.Count, source, idxDateTime)
+            result = NSTSETUPDATA(strSymbol, strDescription, decimalPlaces, columns.Count, source, serialDate)
         Catch ex As Exception
             Try
-                result = NSTSETUPDATA(strSymbol, strDescription, zone_id, columns.Count, source, idxDateTime)
+                result = NSTSETUPDATA(strSymbol, strDescription, decimalPlaces, columns.Count, source, serialDate)
             Catch exs As Exception
                 Throw exs
             End Try
@@ -248,12 +230,12 @@ Module DataFeedModule
 
         For i As Integer = 1 To columns.Count
             ' Collection indexes start at 1, so labels go to columns 1 to Count.
-            result = NSTSETLABEL(strSymbol, zone_id, i, columns(i))
+            result = NSTSETLABEL(strSymbol, decimalPlaces, i, columns(i))
         Next
 
     End Sub
 
-    Public Function FetchRemoteData(ByVal symbol_id As String, ByVal mOffset As String, ByVal interval As String) As Object
+    Public Function FetchRemoteData(ByVal symbol_id As String, ByVal mOffset As String, ByVal interval As String) As String
 
         Dim strMessage As String
 
@@ -270,25 +252,22 @@ Module DataFeedModule
         Return strData
 
     End Function
-    Private Sub AddContentsToDataStream(ByVal strPeriod As String, ByVal strSymbol As String, ByVal strDescription As String, ByVal strSource As String, ByRef columns As Collection, ByVal tsLastUpdate As DateTime, ByVal PosValue As Single, ByVal OutofString As String, ByVal LeaseArg As String)
+    Private Sub AddContentsToDataStream(ByVal strPeriod As String, ByVal strSymbol As String, ByVal strDescription As String, ByVal strSource As String, ByRef columns As Collection, ByVal tsLastUpdate As DateTime, ByVal PosValue As Single, ByVal history As String, ByVal keyPeriod As String)
 
         IsBusy = True
 
         Dim key As String = strSymbol
 
-        Dim sozdata() As String = OutofString.Split(vbLf)
+        Dim rows() As String = history.Split(vbLf)
 
-        Dim k As Integer
         Dim i As Integer
-        k = 0
         ' Row 0 is skipped as a header and the remaining rows are walked from last to first. Any
         ' row that fails to parse is skipped by the empty Catch.
-        For i = sozdata.Length - 1 To 1 Step -1
+        For i = rows.Length - 1 To 1 Step -1
             Try
 
                 ' Field 0 is ignored; fields 1 to 5 are date, close, open, high and low.
-                Dim strData() As String = sozdata(i).Split("|")
-                k = i * 6
+                Dim strData() As String = rows(i).Split("|")
                 Dim close As Double = CDbl(strData(2))
                 Dim open As Double = CDbl(strData(3))
                 Dim high As Double = CDbl(strData(4))
@@ -303,11 +282,6 @@ Module DataFeedModule
                 ' exactly at the start is excluded.
                 If ((Date1 - tsLastUpdate).TotalSeconds) > 0 Then
 
-
-                    Try
-                    Catch exe As Exception
-
-                    End Try
 
                     ' to add the date to the Metadata
                     Dim result As Integer
@@ -364,7 +338,7 @@ Module DataFeedModule
     End Sub
 
     Public Sub OnTimerTick(ByVal state As Object)
-        Dim strResponse As String = FetchPendingKeys()
+        Dim strResponse As String = FetchPendingQuotes()
         If strResponse <> "" Then
             ProcessDownloadedRows(strResponse)
         End If
@@ -377,7 +351,7 @@ Module DataFeedModule
         Return parts(0)
     End Function
 
-    Public Function FetchPendingKeys() As String
+    Public Function FetchPendingQuotes() As String
         Dim strSymbols As String
         Try
             Dim bHasKeys As Boolean = False
@@ -437,8 +411,7 @@ Module DataFeedModule
                 strBid = fields(1)
                 strAsk = fields(2)
                 strDate = fields(3)
-                Dim parsed As Boolean = DateTime.TryParse(strDate, rowDate)
-                If Not parsed Then Continue For
+                If Not DateTime.TryParse(strDate, rowDate) Then Continue For
                 serial_date = rowDate.ToOADate
                 ' Commas are stripped as thousands separators before Val, and the quoted price is
                 ' the bid/ask midpoint: bid "1,234.5" and ask "1,235.5" give (1234.5 + 1235.5) / 2
