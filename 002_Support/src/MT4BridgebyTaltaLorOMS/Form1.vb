@@ -1,7 +1,7 @@
 Imports System.Net
 Namespace MT4BridgebyTaltaLorOMS
 Public Class Form1
-    Public Enum NSOrderActoin
+    Public Enum NSOrderAction
         LONGENTRY_ACTION = 1
         SHORTENTRY_ACTION = 2
         LONGEXIT_ACTION = 3
@@ -51,19 +51,19 @@ Public Class Form1
         Dim FillCode As Integer
         Dim CancelCode As Integer
         Dim ErrMsg As String
-        Dim tmpRet As String
+        Dim reply As String
         ' Any exception, including a failed web request, cancels the order.
         Try
             ' A short entry sells and a short exit buys. An action not listed leaves buysell at 0,
             ' which is sent as Action=0.
             Select Case e.action
-                Case NSOrderActoin.LONGENTRY_ACTION
+                Case NSOrderAction.LONGENTRY_ACTION
                     buysell = Order.LongBuy
-                Case NSOrderActoin.LONGEXIT_ACTION
+                Case NSOrderAction.LONGEXIT_ACTION
                     buysell = Order.LongSell
-                Case NSOrderActoin.SHORTENTRY_ACTION
+                Case NSOrderAction.SHORTENTRY_ACTION
                     buysell = Order.LongSell
-                Case NSOrderActoin.SHORTEXIT_ACTION
+                Case NSOrderAction.SHORTEXIT_ACTION
                     buysell = Order.LongBuy
             End Select
             ' Only market orders, or types not listed, reach the web page. The listed types are
@@ -74,12 +74,12 @@ Public Class Form1
                     CancelCode = AxNSTOrders1.OrderCanceled(e.orderId)
                     ShowPopupMsg(Msg, ToolTipIcon.Error)
                 Case Else
-                    tmpRet = PlacOrder(e.ticker, CStr(e.shares), buysell)
+                    reply = PlaceOrder(e.ticker, CStr(e.shares), buysell)
 
                     ' The reply is read as "code|price". A numeric code above zero is a fill at
                     ' result(1). A first field that is not numeric, or a reply without "|",
                     ' cancels.
-                    result = tmpRet.Split("|"c)
+                    result = reply.Split("|"c)
                     If result.Length > 1 Then
                         If IsNumeric(result(0)) Then
                             Select Case Val(result(0))
@@ -110,9 +110,9 @@ Public Class Form1
     End Sub
     ''' <summary>
     ''' Symbol and Qty go into the query string as given. DownloadString blocks until the page
-    ''' answers. If it throws, HidMsg is skipped and the tray icon stays visible.
+    ''' answers. If it throws, HideMsg is skipped and the tray icon stays visible.
     ''' </summary>
-    Public Function PlacOrder(ByVal Symbol As String, ByVal Qty As String, ByVal Action As Integer) As String
+    Public Function PlaceOrder(ByVal Symbol As String, ByVal Qty As String, ByVal Action As Integer) As String
 
         Dim Msg1 As String
         Msg1 = vbNewLine + " Place order for: " + Symbol + " Amount: " + Qty
@@ -122,7 +122,7 @@ Public Class Form1
         Url = "http://localhost/SendOrder.aspx?symbol=" + Symbol + "&Qty=" + Qty + "&Action=" + Action.ToString()
         Dim Myret As New WebClient
         returnvalue = Myret.DownloadString(Url)
-        HidMsg()
+        HideMsg()
         Return returnvalue
     End Function
 
@@ -152,7 +152,7 @@ Public Class Form1
         End With
 
     End Sub
-    Public Sub HidMsg()
+    Public Sub HideMsg()
         TrayIcon.Visible = False
 
     End Sub
